@@ -120,6 +120,7 @@ Public Class UpdaterTests
         Assert.Equal(File.ReadAllText(Path.Combine(siteFolder, "dtalker.dic")), File.ReadAllText(Path.Combine(engine, "dtalker.dic")))
         Assert.Equal("user dictionary 2026-11" & vbLf, File.ReadAllText(Path.Combine(engine, "dtuser.dic")))
         Assert.Equal(File.ReadAllText(Path.Combine(siteFolder, bitness, "DTtts5.dll")), File.ReadAllText(Path.Combine(engine, "DTtts5.dll")))
+        ' The site serves DownloadFiles/escape.dic, where the index line ..\escape.dic leads: nothing may land beside the engine folder.
         Assert.False(File.Exists(Path.Combine(folder, "escape.dic")))
         Assert.Equal(engineTokenId, New SpeechLib.SpObjectTokenCategory().Default)
         Assert.False(File.Exists(Path.GetTempPath() & "dt_dict_updt_work.txt"))
