@@ -77,7 +77,7 @@ Public Class Form1
         TextBox2.SelectionStart = TextBox2.Text.Length
         TextBox2.ScrollToCaret()
         Dim dictIndexStr As String = downLoadDictIndexData()
-        If 0 <> downloadAndCheck(dictIndexStr, 1, "") Then
+        If dictIndexStr = "" OrElse 0 <> downloadAndCheck(dictIndexStr, 1, "") Then
             Return
         End If
 
@@ -90,7 +90,7 @@ Public Class Form1
             dllIndexStr = downLoadDllIndexData(False)
             rc = downloadAndCheck(dllIndexStr, 1, "x64")
         End If
-        If 0 <> rc Then
+        If dllIndexStr = "" OrElse 0 <> rc Then
             Return
         End If
         Cursor.Current = Cursors.Default
@@ -129,6 +129,7 @@ Public Class Form1
         Voice1.Voice = Voice1.GetVoices("", "").Item(0)
         ttsName = Voice1.Voice.GetAttribute("Name")
         vendor = Voice1.Voice.GetAttribute("Vendor")
+        If vendor = "Create System Development Co, Ltd." AndAlso Voice1.GetVoices("language=409", "").Count = 0 Then vendor = "" '英語の音声がなければ切り替えない
         If vendor = "Create System Development Co, Ltd." Then
             Voice1.Voice = Voice1.GetVoices("language=409", "").Item(0)
             Dim szEng As String = Voice1.Voice.GetAttribute("Name")
@@ -154,7 +155,7 @@ Public Class Form1
         End If
 
         Cursor.Current = Cursors.Default
-        If rc1 > 0 Or rc2 > 0 Then
+        If rc1 > 0 Or rc2 > 0 Or dict_IndexStr = "" Or dll_IndexStr = "" Then
             Dim s1 As Integer = TextBox2.Text.Length
             TextBox2.Text = TextBox2.Text & "アップデート中、エラーがありました。" & vbCrLf & vbCrLf
             TextBox2.Text = TextBox2.Text & "もう一度終了してからやり直してください。" & vbCrLf & vbCrLf
@@ -206,7 +207,7 @@ Public Class Form1
         Dim wc As New WebClient
         Dim indexFile As String
         Try
-            indexFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(Path.GetTempFileName()) & ".txt"
+            indexFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(Path.GetRandomFileName()) & ".txt"
             wc.DownloadFile("http://www.ttsdict.example/DownloadFiles/DTalkerDict/dtalkerdict.txt", indexFile)
         Catch ex As Exception
             wc = Nothing
@@ -226,7 +227,7 @@ Public Class Form1
         Dim wc As New WebClient
         Dim indexFile As String
         Try
-            indexFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(Path.GetTempFileName()) & ".txt"
+            indexFile = Path.GetTempPath() & Path.GetFileNameWithoutExtension(Path.GetRandomFileName()) & ".txt"
             If x86 Then
                 wc.DownloadFile("http://www.ttsdict.example/DownloadFiles/DTalkerDict/x86/dtalkerdllx86.txt", indexFile)
             Else
@@ -331,6 +332,7 @@ Public Class Form1
                             End If
                             If rc < 0 Then
                                 TextBox2.Text = TextBox2.Text & "コピーに失敗しました。：" & dictName & vbCrLf
+                                errCnt = errCnt + 1
                             End If
                             TextBox2.SelectionStart = TextBox2.Text.Length
                             TextBox2.ScrollToCaret()

@@ -129,17 +129,38 @@ Public Class UpdaterTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub UpdateReportsAFailedDownloadOrCopy(ByVal siteLacksTheFile As Boolean)
+        Dim served As String = Path.Combine(siteFolder, "dtalker.dic")
+        If siteLacksTheFile Then
+            File.Move(served, served & ".away")
+        Else
+            ' Mono copies a file into a folder standing at its destination, so a folder of the same name inside it blocks the copy.
+            Directory.CreateDirectory(Path.Combine(engine, "dtalker.dic", "dtalker.dic"))
+        End If
+        Try
+            Using form As Form1 = ShowForm()
+                DirectCast(form.Controls("Button1"), Button).PerformClick()
+                Dim text As String = form.Controls("TextBox2").Text
+                Assert.Contains("アップデート中、エラーがありました。", text)
+                Assert.DoesNotContain("アップデートは完了しました。", text)
+            End Using
+        Finally
+            If siteLacksTheFile Then File.Move(served & ".away", served)
+            File.Delete(Path.GetTempPath() & "dt_dict_updt_work.txt")
+        End Try
+    End Sub
+
     <Fact>
-    Public Sub UpdateReportsAFailedCopy()
-        ' Mono copies a file into a folder standing at its destination, so a folder of the same name inside it blocks the copy.
-        Directory.CreateDirectory(Path.Combine(engine, "dtalker.dic", "dtalker.dic"))
+    Public Sub UpdateRunsWithoutAnEnglishVoice()
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Microsoft\Speech\Voices\Tokens\MSAnna")
         Using form As Form1 = ShowForm()
             DirectCast(form.Controls("Button1"), Button).PerformClick()
-            Dim text As String = form.Controls("TextBox2").Text
-            Assert.Contains("アップデート中、エラーがありました。", text)
-            Assert.DoesNotContain("アップデートは完了しました。", text)
+            Assert.Contains("アップデートは完了しました。", form.Controls("TextBox2").Text)
+            Assert.True(form.Controls("Button2").Enabled)
         End Using
-        File.Delete(Path.GetTempPath() & "dt_dict_updt_work.txt")
     End Sub
 
     <Fact>
