@@ -382,13 +382,13 @@ Public Class Form1
         End Try
     End Function
 
-    Private Sub unzipFile(ByVal zipFile As String, ByVal destDir As string)
-        Dim passWord As string = ""
+    Private Sub unzipFile(ByVal zipFile As String, ByVal destDir As String)
+        Dim fileFilter As String = ""
         Dim fastZip As New FastZip
         fastZip.RestoreAttributesOnExtract = True
         fastZip.RestoreDateTimeOnExtract = True
-        fastZip.CreateEmptyDirectories = true
-        fastZip.ExtractZip(zipFile, destDir, passWord)
+        fastZip.CreateEmptyDirectories = True
+        fastZip.ExtractZip(zipFile, destDir, fileFilter)
     End Sub
 
 End Class
