@@ -23,42 +23,42 @@ Public Class Form1
         Label1.Text = "オンラインで辞書更新の有無をチェックします。インターネット接続を有効にしておいてください。"
         Label2.Text = "問題が発生するのを避けるために起動中のプログラムをすべて終了させておいてください。"
         Voice1 = New SpVoice
-        Dim x As Integer = 0
+        Dim found As Integer = 0
         TextBox2.Text = ""
         dictPath = ""
         Try
             For Each voice As ISpeechObjectToken In Voice1.GetVoices("", "")
                 If voice.MatchesAttributes("Name=たかし") Or voice.MatchesAttributes("Name=けいこ") Or voice.MatchesAttributes("Name=小太郎") Or voice.MatchesAttributes("Name=花ちゃん") Or voice.MatchesAttributes("Name=ロボ太郎") Or voice.MatchesAttributes("Name=ロボ子") Then
-                    x = 1
+                    found = 1
                 End If
             Next
 
             Voice1 = Nothing
 
             Dim regkey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Speech\Voices\Tokens\DTalker_Takashi", False)
-            Dim str = CType((regkey.GetValue("VoiceData", "")), String)
+            Dim str = CType(regkey.GetValue("VoiceData", ""), String)
             regkey.Close()
-            Dim poi As Integer = InStrRev(str, "\")
-            If poi <> 0 Then
-                dictPath = Mid(str, 1, poi)
+            Dim pos As Integer = InStrRev(str, "\")
+            If pos <> 0 Then
+                dictPath = Mid(str, 1, pos)
             Else
-                x = 0
+                found = 0
             End If
 
             str = dictPath & "DTtts5.dll"
             If Not File.Exists(str) Then
-                x = 0
+                found = 0
             End If
 
             str = dictPath & "vc1.dic"
             If Not File.Exists(str) Then
-                x = 0
+                found = 0
             End If
 
         Catch ex As Exception
-            x = 0
+            found = 0
         End Try
-        If x = 0 Then
+        If found = 0 Then
             Button1.Enabled = False
             Button2.Enabled = True
             TextBox2.Text = "アップデート対象のドキュメントトーカがインストールされていません。" & vbCrLf
