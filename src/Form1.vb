@@ -12,8 +12,7 @@ Imports ICSharpCode.SharpZipLib.Zip
 Public Class Form1
     Dim dictPath As String
     Dim Voice1 As SpVoice
-    Dim C As SpObjectTokenCategory
-    Dim K As ISpeechDataKey
+    Dim voiceCategory As SpObjectTokenCategory
     Dim ttsName As String = ""
     Dim vendor As String = ""
     Dim szTempFileTTS As String = Path.GetTempPath() & "dt_dict_updt_work.txt"
@@ -134,11 +133,10 @@ Public Class Form1
             Voice1.Voice = Voice1.GetVoices("language=409", "").Item(0)
             Dim szEng As String = Voice1.Voice.GetAttribute("Name")
             Voice1.Speak("Change " & szEng, SpeechVoiceSpeakFlags.SVSFDefault)
-            C = Voice1.Voice.Category
-            C.Default = Voice1.Voice.Id
+            voiceCategory = Voice1.Voice.Category
+            voiceCategory.Default = Voice1.Voice.Id
             Voice1 = Nothing
-            C = Nothing
-            K = Nothing
+            voiceCategory = Nothing
             TextBox2.Text = TextBox2.Text & "システムの音声を「" & ttsName & "」から「" & szEng & "」にしました。" & vbCrLf & vbCrLf
             Dim sw As StreamWriter = New StreamWriter(szTempFileTTS, False, Encoding.Default)
             sw.Write(ttsName & ":" & vendor)
@@ -184,8 +182,8 @@ Public Class Form1
             If vendor = "Create System Development Co, Ltd." Then
                 Voice1 = New SpVoice
                 Voice1.Voice = Voice1.GetVoices("Name=" & ttsName, "").Item(0)
-                C = Voice1.Voice.Category
-                C.Default = Voice1.Voice.Id
+                voiceCategory = Voice1.Voice.Category
+                voiceCategory.Default = Voice1.Voice.Id
                 TextBox2.Text = TextBox2.Text & vbCrLf & "システムの音声を「" & ttsName & "」に戻しました。" & vbCrLf & vbCrLf
                 Voice1 = Nothing
             End If

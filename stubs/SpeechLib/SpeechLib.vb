@@ -10,9 +10,6 @@ Namespace SpeechLib
         SVSFDefault = 0
     End Enum
 
-    Public Interface ISpeechDataKey
-    End Interface
-
     Public Interface ISpeechObjectToken
         ReadOnly Property Id As String
         ReadOnly Property Category As SpObjectTokenCategory
